@@ -336,7 +336,7 @@ Module BExAnalyzer
             pMinAnaVersion = ioResult.MinAnaVersion
             pMessage = ioResult.Message
 
-            If ioResult.Var.Length > 0 Then
+            If ioResult.Var IsNot Nothing AndAlso ioResult.Var.Length > 0 Then
                 pVarTable = ExtractVarTableFromXML(ioResult.Var)
             End If
 
@@ -425,8 +425,8 @@ Module BExAnalyzer
                 End If
             Next
 
-            ' if even another entrie is present the new ticket is used (instead SNC)
-            If (ioValues.count - 1) > base64Found Then
+            ' if another entrie follows the router, it is the new ticket (instead SNC)
+            If base64Found > 0 AndAlso (ioValues.count - 1) > base64Found Then
                 pTicket2 = ioValues(base64Found + 1)
             End If
 
