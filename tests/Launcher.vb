@@ -22,7 +22,8 @@ Public MustInherit Class Launcher
 
     ''' <summary>Writes a string value where Mono keeps the registry: HKCU under HOME, HKCR under MONO_REGISTRY_PATH.</summary>
     Protected Sub SetRegistryValue(ByVal iKey As String, ByVal iName As String, ByVal iValue As String)
-        Dim lFolder = Path.Combine(Home, iKey.Replace("HKCU\", ".mono/registry/CurrentUser/").Replace("HKCR\", "machine/ClassesRoot/").Replace("\", "/").ToLower())
+        Dim lKey = iKey.ToLower().Replace("\", "/")
+        Dim lFolder = Path.Combine(Home, lKey.Replace("hkcu/", ".mono/registry/CurrentUser/").Replace("hkcr/", "machine/ClassesRoot/"))
         Dim lFile = Path.Combine(lFolder, "values.xml")
         Directory.CreateDirectory(lFolder)
         Dim lValues = If(File.Exists(lFile), XElement.Load(lFile), New XElement("values"))
