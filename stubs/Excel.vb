@@ -19,24 +19,15 @@ Namespace Excel
         Public ReadOnly Workbooks As New Workbooks(Me)
         Public ActiveWorkbook As Workbook
         Private pConnection As New Connection
-        Private pVisible, pDisplayAlerts As Boolean
 
-        Public Property Visible() As Boolean
-            Get
-                Return pVisible
-            End Get
+        Public WriteOnly Property Visible() As Boolean
             Set(ByVal value As Boolean)
-                pVisible = value
                 Console.WriteLine("Excel: Visible " & value)
             End Set
         End Property
 
-        Public Property DisplayAlerts() As Boolean
-            Get
-                Return pDisplayAlerts
-            End Get
+        Public WriteOnly Property DisplayAlerts() As Boolean
             Set(ByVal value As Boolean)
-                pDisplayAlerts = value
                 Console.WriteLine("Excel: DisplayAlerts " & value)
             End Set
         End Property
@@ -67,32 +58,27 @@ Namespace Excel
                (Macro.Contains("!") AndAlso Not Macro.StartsWith(lAddIn & "!", StringComparison.OrdinalIgnoreCase)) Then
                 Throw New COMException("Cannot run the macro '" & Macro & "': it is not in an open workbook.")
             End If
-            Dim lLine As String = lAddIn & ": " & lName & " " & String.Join(", ", Args)
             Select Case lName.ToLower()
-                Case "logon"
-                    Console.WriteLine(lLine)
-                    Return Args(0) <> "" AndAlso Args(1) <> "" AndAlso Args(2) <> ""
-                Case "logonwithparameters"
-                    Console.WriteLine(lLine)
-                    Return Args(1) <> "" AndAlso Args(2) <> "" AndAlso Args(3) <> ""
                 Case "getconnect"
                     Return pConnection
                 Case "getbex"
                     Return New BExTarget()
+            End Select
+            Console.WriteLine(lAddIn & ": " & lName & " " & String.Join(", ", Args))
+            Select Case lName.ToLower()
+                Case "logon"
+                    Return Args(0) <> "" AndAlso Args(1) <> "" AndAlso Args(2) <> ""
+                Case "logonwithparameters"
+                    Return Args(1) <> "" AndAlso Args(2) <> "" AndAlso Args(3) <> ""
                 Case "runquery", "runworkbook"
-                    Console.WriteLine(lLine)
                     Connection.PrintRows(pConnection.VarTable)
                     ActiveWorkbook = Workbooks.Add(Args(0))
                 Case "sapbexreadworkbook", "sapbexnewquery"
-                    Console.WriteLine(lLine)
                     ActiveWorkbook = Workbooks.Add(Args(0))
                 Case "sapbexsetvariables"
-                    Console.WriteLine(lAddIn & ": " & lName)
                     For Each lRow In CType(Args(0), Range).Rows
                         Console.WriteLine("  " & String.Join(" | ", lRow))
                     Next
-                Case Else
-                    Console.WriteLine(lLine)
             End Select
             Return Nothing
         End Function
@@ -110,10 +96,8 @@ Namespace Excel
         ''' <summary>Names match without regard to case; one that is not open raises a COMException.</summary>
         Default Public ReadOnly Property Item(ByVal Index As String) As Workbook
             Get
-                For Each lBook In pBooks
-                    If String.Equals(lBook.Name, Index, StringComparison.OrdinalIgnoreCase) Then Return lBook
-                Next
-                Throw New COMException("Subscript out of range: no open workbook " & Index)
+                If Not IsOpen(Index) Then Throw New COMException("Subscript out of range: no open workbook " & Index)
+                Return pBooks.Find(Function(b) String.Equals(b.Name, Index, StringComparison.OrdinalIgnoreCase))
             End Get
         End Property
 
@@ -241,7 +225,6 @@ Namespace Excel
     ''' <summary>The connection object of BExAnalyzer.xla that GetConnect returns.</summary>
     Public Class Connection
         Private pVarTable As DataTable
-        Private pProcessRRMXQuerVar As Boolean
 
         Public Property VarTable() As DataTable
             Get
@@ -253,12 +236,8 @@ Namespace Excel
             End Set
         End Property
 
-        Public Property ProcessRRMXQuerVar() As Boolean
-            Get
-                Return pProcessRRMXQuerVar
-            End Get
+        Public WriteOnly Property ProcessRRMXQuerVar() As Boolean
             Set(ByVal value As Boolean)
-                pProcessRRMXQuerVar = value
                 Console.WriteLine("BExAnalyzer.xla: GetConnect.ProcessRRMXQuerVar " & value)
             End Set
         End Property
