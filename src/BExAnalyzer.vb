@@ -309,6 +309,7 @@ Module BExAnalyzer
         Dim base64Found = 0
 
         token = iTextReader.ReadToEnd()
+        iTextReader.Close()
         ' content is empty? stop
         If token.Length <= 0 Then
             Return False
@@ -433,7 +434,6 @@ Module BExAnalyzer
         End If
 
 
-        iTextReader.Close()
         Return True
     End Function
 
@@ -801,7 +801,7 @@ Module BExAnalyzer
                         ' "&&" in the server-supplied message is replaced by the installed version
                         ' number. Excel has already quit, and returning Nothing makes Main trace a
                         ' failure.
-                        MsgBox(iMessage.Replace("&&", key), MsgBoxStyle.Critical, "BEx Analyzer")
+                        MsgBox(If(iMessage, "").Replace("&&", key), MsgBoxStyle.Critical, "BEx Analyzer")
 
                         Return Nothing
                     End If
@@ -812,8 +812,8 @@ Module BExAnalyzer
             End If
 
             'set the ProcessID of the Excelprocess in the hWnd (and holds it unmodified) for a 100% identification of the Excel instance (#614469 & 0000729817 2007)
-            SetProp(CType(oExcel.hwnd, Long), "Process ID", GetCurrentProcessId())
-            SetForegroundWindow(oExcel.hwnd)        ' bringt den Focus nach oben im Taskmanager
+            SetProp(New IntPtr(CInt(oExcel.hwnd)), "Process ID", New IntPtr(GetCurrentProcessId()))
+            SetForegroundWindow(New IntPtr(CInt(oExcel.hwnd)))        ' bringt den Focus nach oben im Taskmanager
         Catch ex As Exception
             Trace.WriteLine("BExAnalyzer: " & ex.Message)
             Trace.Flush()
@@ -826,13 +826,13 @@ Module BExAnalyzer
         Return oExcel
     End Function
 
-    Private Declare Function SetForegroundWindow Lib "user32" (ByVal hwnd As Long) As Long
+    Private Declare Function SetForegroundWindow Lib "user32" (ByVal hwnd As IntPtr) As Integer
 
-    Private Declare Function SetProp Lib "user32" Alias "SetPropA" (ByVal hwnd As Long, _
+    Private Declare Function SetProp Lib "user32" Alias "SetPropA" (ByVal hwnd As IntPtr, _
                                                                    ByVal lpString As String, _
-                                                                   ByVal hData As Long) As Long
+                                                                   ByVal hData As IntPtr) As Integer
 
-    Private Declare Function GetCurrentProcessId Lib "kernel32" () As Long
+    Private Declare Function GetCurrentProcessId Lib "kernel32" () As Integer
 
     ''' <summary>
     ''' Reads the install folder from the Path value of HKCR\SAP.BusinessExplorer.Analyzer, or from
@@ -1031,7 +1031,7 @@ Module BExAnalyzer
                             oExcel.quit
                         End If
 
-                        MsgBox(iMessage.Replace("&&", key), MsgBoxStyle.Critical, "BEx Analyzer")
+                        MsgBox(If(iMessage, "").Replace("&&", key), MsgBoxStyle.Critical, "BEx Analyzer")
 
                         Return Nothing
                     End If
@@ -1090,7 +1090,7 @@ Module BExAnalyzer
         Dim RowIndex As Integer
         For Each iVarRow In iVarTable.Rows
             For ColIndex As Integer = 0 To iVarTable.Columns.Count - 1
-                iVariables(RowIndex, ColIndex) = iVarRow(ColIndex)
+                iVariables(RowIndex, ColIndex) = iVarRow(ColIndex).ToString
             Next
             RowIndex += 1
         Next

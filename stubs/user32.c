@@ -3,14 +3,14 @@
    points user32 to this library, and each call prints what it was asked and reports success. */
 #include <stdio.h>
 
-long long SetPropA(long long hwnd, const char *name, long long data) {
-  printf("user32: SetProp %lld '%s' %lld\n", hwnd, name, data);
+int SetPropA(long hwnd, const char *name, long data) {
+  printf("user32: SetProp %ld '%s' %ld\n", hwnd, name, data);
   fflush(stdout);
   return 1;
 }
 
-long long SetForegroundWindow(long long hwnd) {
-  printf("user32: SetForegroundWindow %lld\n", hwnd);
+int SetForegroundWindow(long hwnd) {
+  printf("user32: SetForegroundWindow %ld\n", hwnd);
   fflush(stdout);
   return 1;
 }

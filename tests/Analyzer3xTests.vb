@@ -23,8 +23,8 @@ Public Class Analyzer3xTests
         Dim lExpected = Function(iRows() As String) {"sapbex.xla: sapBEXnewQuery ZQUERY1", "Excel: Worksheets.Add Sheet1", "sapbex.xla: SAPBEXsetVariables"}.
             Concat(iRows).Concat({"Excel: DisplayAlerts False", "Excel: Worksheet.Delete Sheet1", "sapbex.xla: SAPBEXrefresh True"}).ToArray()
         InOrder(Request("[Request]", "Data=BWP,JDOE,EN,bwhost,01,,ZQUERY1,100,ANA_3X", "", "", "",
-                        "VNAM=V1:SIGN=I:LOW=0001", "VNAM=V2:SIGN=E:LOW=5"),
-                lExpected({"  V1 | I | 0001", "  V2 | E | 5"}))
+                        "VNAM=V1:SIGN=I:LOW=0001", "VNAM=V2:SIGN=E"),
+                lExpected({"  V1 | I | 0001", "  V2 | E | "}))
         InOrder(Request("<?xml version=""1.0""?><RRMX><CONNECTION><SYSTEM>BWP</SYSTEM><USER>JDOE</USER><SERVER>bwhost</SERVER>",
                         "<SYSNO>01</SYSNO></CONNECTION><OPEN_OBJECT><COMPID>ZQUERY1</COMPID></OPEN_OBJECT><TOOL>ANA_3X</TOOL>",
                         "<VAR_TABLE><RRX_VAR><VNAM>V1</VNAM><VARTYP>1</VARTYP><VPARSEL>P</VPARSEL><SIGN>I</SIGN><OPT>EQ</OPT>",
@@ -54,6 +54,9 @@ Public Class Analyzer3xTests
     Public Sub MinimumVersionAboveTheAddInQuitsExcel()
         InOrder(Request("[Request]", "Data=BWP,JDOE,EN,bwhost,01,WB1,,100,ANA_3X", "", "", "", "99999", "Update && please"),
                 "Excel: RunAutoMacros 1 of sapbex.xla", "Excel: Quit", "BExAnalyzer 3x: ")
+        ' An empty message reaches the message box too, which fails here for want of a display.
+        InOrder(Request("[Request]", "Data=BWP,JDOE,EN,bwhost,01,WB1,,100,ANA_3X", "", "", "", "99999", ""),
+                "Excel: Quit", "BExAnalyzer 3x: ", "System.Windows.Forms")
     End Sub
 
 End Class
