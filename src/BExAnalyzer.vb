@@ -317,8 +317,7 @@ Module BExAnalyzer
 
         ' RRMX can also be called with <?Xml version format - Start
         If token.Substring(0, 20).ToLower.Trim.StartsWith("<?xml") Then
-            Dim ioResult = New BExDeSer_RRMX
-            ioResult = Deserialize(token)
+            Dim ioResult = Deserialize(token)
             pSystem = ioResult.Connection.System
             pUser = ioResult.Connection.User
             pLanguage = ioResult.Connection.Language
@@ -460,7 +459,7 @@ Module BExAnalyzer
             Dim nodeXML As String = nodes.Item(0).OuterXml
             Dim nodeReader As XmlTextReader
             nodeReader = New XmlTextReader(nodeXML, XmlNodeType.Element, Nothing)
-            Dim serializer As New XmlSerializer(New BExDeSer_RRMX().GetType)
+            Dim serializer As New XmlSerializer(GetType(BExDeSer_RRMX))
             Return CType(serializer.Deserialize(nodeReader), BExDeSer_RRMX)
         Else
             Return (New BExDeSer_RRMX())
@@ -475,7 +474,6 @@ Module BExAnalyzer
     ''' </summary>
     Private Function ExtractVarTableFromCommaSeparatedContent(ByVal iValues As StringArrayList, ByVal iVariablesStart As Integer) As DataTable
         ' cereate DataTable new for filling with pParameter
-        Dim ioList As New ArrayList
         Dim ioVarTable As New DataTable
         Dim ioColumn As DataColumn
         Dim lValue As String = Nothing
@@ -593,7 +591,6 @@ Module BExAnalyzer
 
         For Each ioVar In iVarArray
             Dim avar As BExDeSer_Var = CType(ioVar, BExDeSer_Var)
-            Dim nametypevariable As Type = GetType(BExDeSer_Var)
             Dim ioRow As DataRow = ioVarTable.NewRow()
             ioRow.Item("VNAM") = avar.VNAM
             ioRow.Item("VARTYP") = avar.VARTYP
@@ -613,7 +610,6 @@ Module BExAnalyzer
             ioRow.Item("VTXT") = avar.VTXT
             ioRow.Item("VTXT_LEN") = avar.VTXT_LEN
             ioRow.Item("HELP_AVAIL") = avar.HELP_AVAIL
-            ioRow.Item("VTXT_LEN") = avar.VTXT_LEN
             ioRow.Item("MSG_NR") = avar.MSG_NR
             ioRow.Item("IOBJNM") = avar.IOBJNM
             ioRow.Item("LOW_CMP") = avar.LOW_CMP
@@ -1247,10 +1243,9 @@ Module BExAnalyzer
         End Function
 
         ''' <summary>
-        ''' Declared As String, so callers receive "True" or "False" and convert it back.
         ''' File.Exists gives False for Nothing or empty paths.
         ''' </summary>
-        Public Shared Function DoesFileExist(ByVal path As String) As String
+        Public Shared Function DoesFileExist(ByVal path As String) As Boolean
             'function returns true if  the path avaibable to the caller exists. False otherwise.
             If File.Exists(path) Then
                 DoesFileExist = True
@@ -1266,7 +1261,7 @@ Module BExAnalyzer
             ' function will store all lines in the file in the until all lines in the file are read
             GetFileLines = New StringArrayList()
 
-            If CBool(DoesFileExist(path)) = True Then
+            If DoesFileExist(path) = True Then
                 Dim ioSr As StreamReader = File.OpenText(path)
                 Dim ioString As String
                 Do
