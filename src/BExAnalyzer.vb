@@ -76,8 +76,8 @@ Module BExAnalyzer
     Private ReadOnly Property TracesFolder() As String
         Get
             ' Static: TEMP is read once, on first access, and reused for the life of the process.
-            Static CommonApplicationDataPath As String = System.Environment.GetEnvironmentVariable("TEMP")
-            TracesFolder = CommonApplicationDataPath + "\" + cFolderBW + "\" + cFolderAnalyzer + "\" + cFolderTraces
+            Static TempPath As String = System.Environment.GetEnvironmentVariable("TEMP")
+            TracesFolder = TempPath + "\" + cFolderBW + "\" + cFolderAnalyzer + "\" + cFolderTraces
         End Get
     End Property
 
@@ -94,9 +94,9 @@ Module BExAnalyzer
         Dim lFilePath As String = Nothing
         Dim lFileExtension As String = Nothing
         Dim lFileExists As Boolean
-        Dim iWBID As Boolean = True
+        Dim lRequestFile As Boolean = True
         Dim oExcel As Object = Nothing
-        Dim probJobFound As Boolean = False ' will be changed to True if a Problem Job was found while collecting the parameters
+        Dim lParametersFound As Boolean = False ' will be changed to True if the request file holds parameters
 
         ActivateTrace()
         ' Rebuilds a path the shell split at spaces. For example, "C:\My" and "Files\a.bex" give
@@ -108,7 +108,7 @@ Module BExAnalyzer
         lFileExtension = GetFileExtension(lFilePath)
         ' Any extension containing "bex" marks a server command file. Other files are opened as
         ' workbooks, and no path at all starts Excel with no workbook.
-        If InStr(lFileExtension, "bex") = 0 Then iWBID = False
+        If InStr(lFileExtension, "bex") = 0 Then lRequestFile = False
         Trace.WriteLine("***********************************************************")
         Trace.WriteLine("BExAnalyzer.exe called:")
         Trace.WriteLine("  - File Path: " & lFilePath)
@@ -116,7 +116,7 @@ Module BExAnalyzer
         If lFilePath Is Nothing Then
             Trace.WriteLine("  triggered from Windows")
         Else
-            If iWBID = True Then
+            If lRequestFile = True Then
                 Trace.WriteLine("  triggered from BW server using transaction RRMX/RRMXP")
             Else
                 Trace.WriteLine("  triggered from ???")
@@ -125,7 +125,7 @@ Module BExAnalyzer
         Trace.WriteLine("***********************************************************")
 
         Try
-            If iWBID = False Then
+            If lRequestFile = False Then
                 ' Basis Area RRMX/RRMXP
                 oExcel = CreateBexAnalyzerExcelApplication()
                 If lFilePath Is Nothing = False Then
@@ -143,13 +143,13 @@ Module BExAnalyzer
                 End If
             Else
                 ' Tools Area RRMXP
-                ' Workbook id is given and identifies the file to be read for retrieving the parameters
+                ' A request file is given and is read for retrieving the parameters
                 If lFilePath Is Nothing = False Then
                     If lFileExists = True Then
-                        ' probJobFound becomes the iLogon argument of StartBExAnalyzer. It is True
+                        ' lParametersFound becomes the iLogon argument of StartBExAnalyzer. It is True
                         ' for any non-empty command file, and False when the file is missing or
                         ' empty.
-                        probJobFound = ExtractFileContent(lFilePath)
+                        lParametersFound = ExtractFileContent(lFilePath)
                     End If
                 End If
                 ApplySettings()
@@ -157,8 +157,8 @@ Module BExAnalyzer
                 ' An empty tool, after ApplySettings, or ANA_OPEN_QV uses the current Analyzer.
                 ' Exit Try skips the Select, but Finally still runs.
                 If pTool = "" Or pTool = cToolBExAnalyzerQueryView Then
-                    ' BEx Analyzer for Excel Open View (possibly a Problem Job was found while extracting the file content)
-                    oExcel = StartBExAnalyzer(probJobFound)
+                    ' BEx Analyzer for Excel Open View, logging on when the request file held parameters
+                    oExcel = StartBExAnalyzer(lParametersFound)
                     Exit Try
                 End If
                 ' Tool values not listed here match no Case, and nothing is started.
@@ -201,7 +201,7 @@ Module BExAnalyzer
             ' Only server command files are deleted, and only after tracing is closed. A workbook
             ' opened directly is never removed. Delete errors are ignored so the launcher still
             ' exits normally.
-            If iWBID = True Then
+            If lRequestFile = True Then
                 If lFilePath Is Nothing = False Then
                     If FileHelper.DoesFileExist(lFilePath) Then
                         Try
@@ -304,20 +304,20 @@ Module BExAnalyzer
     ''' False only for an empty file, and True for every non-empty file.
     ''' </summary>
     Private Function ExtractFileContent(ByVal iFilePath As String) As Boolean
-        Dim token As String = Nothing
+        Dim lContent As String = Nothing
         Dim iTextReader As TextReader = New StreamReader(iFilePath)
-        Dim base64Found = 0
+        Dim lRouterIndex = 0
 
-        token = iTextReader.ReadToEnd()
+        lContent = iTextReader.ReadToEnd()
         iTextReader.Close()
         ' content is empty? stop
-        If token.Length <= 0 Then
+        If lContent.Length <= 0 Then
             Return False
         End If
 
         ' RRMX can also be called with <?Xml version format - Start
-        If token.Substring(0, 20).ToLower.Trim.StartsWith("<?xml") Then
-            Dim ioResult = Deserialize(token)
+        If lContent.Substring(0, 20).ToLower.Trim.StartsWith("<?xml") Then
+            Dim ioResult = Deserialize(lContent)
             pSystem = ioResult.Connection.System
             pUser = ioResult.Connection.User
             pLanguage = ioResult.Connection.Language
@@ -353,7 +353,7 @@ Module BExAnalyzer
 
             Dim ioValues As New StringArrayList
             Trace.WriteLine("------------- File content ------------- ")
-            For i = 0 To ioLines.count - 1
+            For i = 0 To ioLines.Count - 1
                 If i = 0 Then
                     Dim ioSub = New StringArrayList()
                     ' Only this first remaining line is comma-separated. Fields 0 to 8 are system,
@@ -392,7 +392,7 @@ Module BExAnalyzer
             ' and variables start at 12.
             Dim iVariablesStart As Integer = 14
 
-            If ioValues.count > 12 Then
+            If ioValues.Count > 12 Then
                 pMinAnaVersion = ioValues(12)
                 If pMinAnaVersion.StartsWith("VNAM=") Then
                     iVariablesStart = 12
@@ -403,7 +403,7 @@ Module BExAnalyzer
             ' The message is only read when a minimum version is present. An empty message becomes
             ' Nothing.
             If pMinAnaVersion IsNot Nothing Then
-                If ioValues.count > 13 Then
+                If ioValues.Count > 13 Then
                     pMessage = ioValues(13)
                     If pMessage = "" Then
                         pMessage = Nothing
@@ -412,22 +412,22 @@ Module BExAnalyzer
             End If
 
             ' check if variables are present
-            If ioValues.count > iVariablesStart Then
+            If ioValues.Count > iVariablesStart Then
                 pVarTable = ExtractVarTableFromCommaSeparatedContent(ioValues, iVariablesStart)
             End If
 
             ' search the router entrie (last entry that has two "/" encapsulated)
-            For ioEntrieCounter = ioValues.count - 1 To 0 Step -1
+            For ioEntrieCounter = ioValues.Count - 1 To 0 Step -1
                 If ioValues(ioEntrieCounter).StartsWith("/H/") Then
                     pRouter = ioValues(ioEntrieCounter)
-                    base64Found = ioEntrieCounter
+                    lRouterIndex = ioEntrieCounter
                     Exit For
                 End If
             Next
 
             ' if another entrie follows the router, it is the new ticket (instead SNC)
-            If base64Found > 0 AndAlso (ioValues.count - 1) > base64Found Then
-                pTicket2 = ioValues(base64Found + 1)
+            If lRouterIndex > 0 AndAlso (ioValues.Count - 1) > lRouterIndex Then
+                pTicket2 = ioValues(lRouterIndex + 1)
             End If
 
         End If
@@ -477,7 +477,7 @@ Module BExAnalyzer
         Dim ioVarTable As New DataTable
         Dim ioColumn As DataColumn
         Dim lValue As String = Nothing
-        For j As Integer = iVariablesStart To iValues.count - 1
+        For j As Integer = iVariablesStart To iValues.Count - 1
 
             If iValues(j).StartsWith("VNAM=") Then
                 ' variable definitions are given
@@ -503,7 +503,7 @@ Module BExAnalyzer
             Next
         End If
 
-        For j As Integer = iVariablesStart To iValues.count - 1
+        For j As Integer = iVariablesStart To iValues.Count - 1
             If iValues(j).StartsWith("VNAM=") Then AppendVarRow(ioVarTable, iValues(j))
         Next
 
@@ -784,12 +784,12 @@ Module BExAnalyzer
                     ' The actual version is the last dot-separated part of the add-in's Version
                     ' property, compared as an integer. For example, "x.y.123" against a minimum
                     ' of "120" passes. Any failure here is only traced and startup continues.
-                    Dim key As String = oExcel.Workbooks("BExAnalyzer.xla").CustomDocumentProperties("Version").Value
-                    key = key.Substring(key.LastIndexOf(".") + 1)
+                    Dim lVersion As String = oExcel.Workbooks("BExAnalyzer.xla").CustomDocumentProperties("Version").Value
+                    lVersion = lVersion.Substring(lVersion.LastIndexOf(".") + 1)
 
-                    Trace.WriteLine("BExAnalyzer.xla Minimum Version: " & iMinVersion & "; BExAnalyzer.xla Actual Version: " & key)
+                    Trace.WriteLine("BExAnalyzer.xla Minimum Version: " & iMinVersion & "; BExAnalyzer.xla Actual Version: " & lVersion)
 
-                    If CInt(key) < CInt(iMinVersion) Then
+                    If CInt(lVersion) < CInt(iMinVersion) Then
                         If oExcel Is Nothing = False Then
                             oExcel.quit
                         End If
@@ -797,7 +797,7 @@ Module BExAnalyzer
                         ' "&&" in the server-supplied message is replaced by the installed version
                         ' number. Excel has already quit, and returning Nothing makes Main trace a
                         ' failure.
-                        MsgBox(If(iMessage, "").Replace("&&", key), MsgBoxStyle.Critical, "BEx Analyzer")
+                        MsgBox(If(iMessage, "").Replace("&&", lVersion), MsgBoxStyle.Critical, "BEx Analyzer")
 
                         Return Nothing
                     End If
@@ -880,20 +880,21 @@ Module BExAnalyzer
 
     ''' <summary>
     ''' Starts Excel with the add-in. When iLogon is True it also logs on and opens the requested
-    ''' object. With iLogon False, value stays False and only the "not provided" trace is written.
+    ''' object. With iLogon False, the logon value stays False and only the "not provided" trace is
+    ''' written.
     ''' </summary>
     Private Function StartBExAnalyzer(Optional ByVal iLogon As Boolean = True) As Object
         ' starts the BEx Analyzer via Excel
         Dim oExcel As Object = CreateBexAnalyzerExcelApplication(pMinAnaVersion, pMessage)
         StartBExAnalyzer = oExcel
 
-        Dim value As Boolean
+        Dim lLogonValue As Boolean
 
         If oExcel Is Nothing = False Then
             Try
                 If iLogon = True Then
                     'call addin logon method
-                    value = oExcel.Run("LogOn", _
+                    lLogonValue = oExcel.Run("LogOn", _
                         pUser, _
                         pSystem, _
                         pServer, _
@@ -911,7 +912,7 @@ Module BExAnalyzer
 
                 ' For ANA_OPEN_QV the id is opened as a query view. Otherwise a query id takes
                 ' precedence over a workbook id, and with neither set nothing opens after logon.
-                If value Then
+                If lLogonValue Then
                     ' Logon successful
                     If pTool = cToolBExAnalyzerQueryView Then
                         ' Open Query/ View
@@ -1019,15 +1020,15 @@ Module BExAnalyzer
 
             If iMinVersion Is Nothing = False Then
                 Try
-                    Dim key As String = oExcel.Workbooks("sapbex.xla").CustomDocumentProperties("Version").Value
-                    key = key.Substring(key.LastIndexOf(".") + 1)
+                    Dim lVersion As String = oExcel.Workbooks("sapbex.xla").CustomDocumentProperties("Version").Value
+                    lVersion = lVersion.Substring(lVersion.LastIndexOf(".") + 1)
 
-                    If CInt(key) < CInt(iMinVersion) Then
+                    If CInt(lVersion) < CInt(iMinVersion) Then
                         If oExcel Is Nothing = False Then
                             oExcel.quit
                         End If
 
-                        MsgBox(If(iMessage, "").Replace("&&", key), MsgBoxStyle.Critical, "BEx Analyzer")
+                        MsgBox(If(iMessage, "").Replace("&&", lVersion), MsgBoxStyle.Critical, "BEx Analyzer")
 
                         Return Nothing
                     End If
@@ -1090,19 +1091,19 @@ Module BExAnalyzer
             Next
             RowIndex += 1
         Next
-        Dim value As Object = iExcel.ActiveWorkbook.Worksheets.Add
+        Dim ioSheet As Object = iExcel.ActiveWorkbook.Worksheets.Add
         For Row As Integer = 0 To iVarTable.Rows.Count - 1
             For Col As Integer = 0 To iVarTable.Columns.Count - 1
                 ' The leading apostrophe stores each value as literal text, so Excel does not turn
                 ' values like 0001 into numbers. Cells are 1-based, hence the +1.
-                value.Cells(Row + 1, Col + 1) = "'" + iVariables(Row, Col)
+                ioSheet.Cells(Row + 1, Col + 1) = "'" + iVariables(Row, Col)
             Next
         Next
-        Dim var As Object = value.Range(value.Cells(1, 1), value.Cells(iVarTable.Rows.Count, iVarTable.Columns.Count))
-        iExcel.Run("SAPBEX.xla!SAPBEXsetVariables", var)
+        Dim ioRange As Object = ioSheet.Range(ioSheet.Cells(1, 1), ioSheet.Cells(iVarTable.Rows.Count, iVarTable.Columns.Count))
+        iExcel.Run("SAPBEX.xla!SAPBEXsetVariables", ioRange)
         ' Suppresses Excel's confirmation prompt when the temporary sheet is deleted.
         iExcel.DisplayAlerts = False
-        iExcel.ActiveWorkbook.Worksheets(value.Name).Delete
+        iExcel.ActiveWorkbook.Worksheets(ioSheet.Name).Delete
         iExcel.Run("SAPBEX.xla!SAPBEXrefresh", True)
     End Sub
 
@@ -1303,7 +1304,7 @@ Module BExAnalyzer
 
 #Region "methods"
 
-        Public ReadOnly Property count() As Integer
+        Public ReadOnly Property Count() As Integer
             Get
                 Return pArrayList.Count
             End Get
@@ -1363,7 +1364,7 @@ Module BExAnalyzer
         End Sub
 
         Public Sub Add(ByVal items As StringArrayList)
-            For index As Integer = 0 To items.count - 1
+            For index As Integer = 0 To items.Count - 1
                 pArrayList.Add(items(index))
             Next
         End Sub
